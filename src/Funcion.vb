@@ -1,0 +1,4 @@
+Namespace Global.Funcion
+    Public Class Funcion
+    End Class
+End Namespace
