@@ -33,18 +33,17 @@ Public Class sentMantenimientoPromocion
                            ByVal Codigo_Usuario As Long,
                             ByVal Codigo_Empresa As Long) As Boolean
 
+        ' With a String compared to 0, Visual Basic compares the values as numbers. A branch code
+        ' of "0" or "00" therefore becomes the all-branches marker. Because this runs before the
+        ' connection opens, a non-numeric code raises an exception to the caller instead of returning False.
+        If (Codigo_Sucursal = 0) Then
+            Codigo_Sucursal = "NULL"
+        End If
         ser.Abrir(sqlc)
         ' The rollback in the Catch uses this same transaction name.
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarPrecio")
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
-
-        ' With a String compared to 0, Visual Basic compares the values as numbers. A branch code
-        ' of "0" or "00" therefore becomes the all-branches marker. Because this runs before the
-        ' Try, a non-numeric code raises an exception to the caller instead of returning False.
-        If (Codigo_Sucursal = 0) Then
-            Codigo_Sucursal = "NULL"
-        End If
         Try
 
             sql = ""
@@ -93,14 +92,13 @@ Public Class sentMantenimientoPromocion
                             ByVal fechaHasta As String,
                            ByVal Codigo_Usuario As Long,
                            ByVal Codigo_Empresa As Long) As Boolean
+        If (Codigo_Sucursal = 0) Then
+            Codigo_Sucursal = "NULL"
+        End If
         ser.Abrir(sqlc)
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "EliminarPrecios")
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
-
-        If (Codigo_Sucursal = 0) Then
-            Codigo_Sucursal = "NULL"
-        End If
         Try
             sql = ""
 
@@ -174,23 +172,21 @@ Public Class sentMantenimientoPromocion
                             ByVal fechaHasta As String,
                            ByVal Codigo_Usuario As Long,
                             ByVal Codigo_Empresa As Long) As Boolean
+        If (Codigo_Sucursal = 0) Then
+            Codigo_Sucursal = "NULL"
+        End If
         ser.Abrir(sqlc)
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarPrecio")
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
-
-        If (Codigo_Sucursal = 0) Then
-            Codigo_Sucursal = "NULL"
-        End If
         Try
             sql = ""
 
             sql = "UPDATE PROMOCION SET " & _
                         "FECHADESDE = @FechaDesde, FECHAHASTA= @FechaHasta " & _
                         " WHERE codempresa = " & Codigo_Empresa & "" & _
-                        " and codsucursal = @CodSucursal" & _
-                        " and codproducto = " & CodProducto & "" & _
-                        " and FECHADESDE = @FechaDesde and FECHAHASTA = @FechaHasta "
+                        If(Codigo_Sucursal = "NULL", " and codsucursal is null", " and codsucursal = @CodSucursal") & _
+                        " and codproducto = " & CodProducto & ""
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@CodSucursal", If(Codigo_Sucursal = "NULL", DBNull.Value, CObj(Codigo_Sucursal)))
@@ -322,12 +318,12 @@ Public Class sentMantenimientoPromocion
                 End If
                 Return False
             Catch
-
+                Throw
             Finally
                 dr.Close()
-                ser.Cerrar(sqlc)
             End Try
         Finally
+            ser.Cerrar(sqlc)
         End Try
     End Function
 
@@ -368,12 +364,12 @@ Public Class sentMantenimientoPromocion
                 Return False
 
             Catch
-
+                Throw
             Finally
                 dr.Close()
-                ser.Cerrar(sqlc)
             End Try
         Finally
+            ser.Cerrar(sqlc)
         End Try
     End Function
 

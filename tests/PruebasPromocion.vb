@@ -55,10 +55,14 @@ Public Class PruebasPromocion
     End Sub
 
     <Fact>
-    Sub ModificarDejaLaFilaComoEstaba()
+    Sub ModificarCambiaElRangoDeEsaSucursal()
+        Agregar(10, "0")
         Agregar(10, "1")
-        Assert.True(promociones.Modificar(10, "1", Desde, Hasta, 7, 1))
-        Assert.Equal({1L, Desde, Hasta}, Assert.Single(Filas()).ItemArray.Skip(1).Take(3))
+        Agregar(10, "2")
+        Assert.True(promociones.Modificar(10, "1", Desde, "2027-01-31", 7, 1))
+        Assert.True(promociones.Modificar(10, "0", "2027-02-01", "2027-02-28", 7, 1))
+        Assert.Equal({"-2027-02-01-2027-02-28", "1-2026-12-01-2027-01-31", "2-2026-12-01-2026-12-31"},
+                     Filas().Select(Function(f) f("CODSUCURSAL") & "-" & f("FECHADESDE") & "-" & f("FECHAHASTA")))
     End Sub
 
     <Fact>
