@@ -317,8 +317,6 @@ Public Class sentMantenimientoPromocion
                     Return True
                 End If
                 Return False
-            Catch
-                Throw
             Finally
                 dr.Close()
             End Try
@@ -363,8 +361,6 @@ Public Class sentMantenimientoPromocion
                 End If
                 Return False
 
-            Catch
-                Throw
             Finally
                 dr.Close()
             End Try
